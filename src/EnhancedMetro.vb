@@ -881,6 +881,7 @@ Public Class EnhancedMetro
         Dim direction2 As String = ""
         Dim DisplayN1 As Short = 0
         Dim DisplayN2 As Short = 0
+        ShowDisplay = False
 
         ' Platforms within DisplayRadius fill the rows in index order. The first fills row 1, the
         ' second fills row 2, and later ones are ignored. This only applies on foot.
