@@ -11,7 +11,6 @@ Public Class EnhancedMetroTests
     Private Const Ini As String = "scripts/EnhancedMetro.ini"
 
     Public Sub New()
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Host.Program.Start()
     End Sub
 
@@ -36,6 +35,12 @@ Public Class EnhancedMetroTests
         Return Frame.Screen.Exists(Function(line) line.StartsWith(item))
     End Function
 
+    Private Sub AssertShows(ParamArray items As String())
+        For Each item In items
+            Assert.True(Shows(item), item)
+        Next
+    End Sub
+
     Private ReadOnly Property Player As Ped
         Get
             Return Game.Player.Character
@@ -45,24 +50,24 @@ Public Class EnhancedMetroTests
     <Fact>
     Public Sub SettingsPlaceBothBoardsAndSetTheCustomKeys()
         Run("at 102 -1712 30", "press Context", "tick 2")
-        Assert.True(Shows("rectangle at 13,13 size 400,163"))
+        AssertShows("rectangle at 13,13 size 400,163")
 
         StartWith("DISPLAYX=50 DISPLAYY=60 ENABLECUSTOMDISPLAYKEY=True CUSTOMDISPLAYKEY=G ENABLECUSTOMSKIPWAITINGKEY=True CUSTOMSKIPWAITINGKEY=H")
         Run("at 102 -1712 30", "press Context", "tick 2")
         Assert.Empty(Frame.Screen)
         Run("key G", "tick", "up G", "tick")
-        Assert.True(Shows("rectangle at 50,60 size 400,163"))
+        AssertShows("rectangle at 50,60 size 400,163")
         Run("key H", "tick", "up H", "press PhoneSelect", "tick")
         Assert.Equal(New Vector3(-206, -1019, 30), Player.Position)
         Run("at 90 -1700 30", "train on", "tick")
-        Assert.True(Shows("rectangle at 50,60 size 400,115"))
+        AssertShows("rectangle at 50,60 size 400,115")
     End Sub
 
     <Fact>
     Public Sub SettingsFallBackToLOrStopTheScript()
         StartWith("DISPLAYX=13 DISPLAYY=13 ENABLECUSTOMDISPLAYKEY=True CUSTOMDISPLAYKEY=Home")
         Run("at 102 -1712 30", "key L", "tick", "up L", "tick")
-        Assert.True(Shows("text ""Davis"""))
+        AssertShows("text ""Davis""")
 
         StartWith("DISPLAYX=left DISPLAYY=13")
         Run("at 90 -1700 30", "train on", "tick 2")
@@ -75,53 +80,46 @@ Public Class EnhancedMetroTests
         Run("at 102 -1712 30", "press Context", "tick")
         Assert.Empty(Frame.Screen)
         Run("tick")
-        For Each item In {"texture .\\scripts\\EnhancedMetro\\Images\\LST_Logo.png at 183,17", "text ""Davis"" at 213,79", "text ""M"" at 69,127",
-                          "text ""Pillbox South"" at 125,140", "text ""LSIA Terminal 4"" at 269,140", "text ""Terminal"" at 269,180 scale 0.5 color 255,255,0,0"}
-            Assert.True(Shows(item), item)
-        Next
+        AssertShows("texture .\\scripts\\EnhancedMetro\\Images\\LST_Logo.png at 183,17", "text ""Davis"" at 213,79", "text ""M"" at 69,127",
+                    "text ""Pillbox South"" at 125,140", "text ""LSIA Terminal 4"" at 269,140", "text ""Terminal"" at 269,180 scale 0.5 color 255,255,0,0")
         Run("press Context", "tick 2")
-        Assert.True(Shows("text ""Davis"""))
+        AssertShows("text ""Davis""")
         Run("tick 4", "press Context", "tick 2")
         Assert.Empty(Frame.Screen)
 
         Run("at 0 0 0", "tick 4", "press Context", "tick 2")
         Assert.Empty(Frame.Screen)
         Run("at -300 -354 10", "tick 4", "press Context", "tick 2")
-        For Each item In {"text ""Platform""", "text ""2"" at 69,127", "text ""Southbound""", "text ""LSIA Terminal 4"" at 269,140"}
-            Assert.True(Shows(item), item)
-        Next
+        AssertShows("text ""Platform""", "text ""2"" at 69,127", "text ""Southbound""", "text ""LSIA Terminal 4"" at 269,140")
     End Sub
 
     <Fact>
     Public Sub InTrainBoardWelcomesThenListsTheNextStops()
         Run("at 90 -1700 30", "train on", "tick")
-        Assert.True(Shows("text ""Welcome to"""))
-        Assert.True(Shows("text ""Los Santos Transit By Metro"""))
+        AssertShows("text ""Welcome to""", "text ""Los Santos Transit By Metro""")
         Run("tick")
-        For Each item In {"text ""LSIA Terminal 4"" at 269,38", "text ""Pillbox South"" at 125,153", "text ""Little Seoul"" at 125,133",
-                          "text ""Del Perro"" at 125,113", "text ""Portola Drive"" at 125,93"}
-            Assert.True(Shows(item), item)
-        Next
+        AssertShows("text ""LSIA Terminal 4"" at 269,38", "text ""Pillbox South"" at 125,153", "text ""Little Seoul"" at 125,133",
+                    "text ""Del Perro"" at 125,113", "text ""Portola Drive"" at 125,93")
         Run("at -206 -1019 30", "tick")
-        Assert.True(Shows("text ""Little Seoul"" at 125,153"))
+        AssertShows("text ""Little Seoul"" at 125,153")
 
         Host.Program.Start()
         Run("at -560 -1320 27", "train on", "tick 2")
-        Assert.True(Shows("text ""LSIA Terminal 4"" at 125,133"))
+        AssertShows("text ""LSIA Terminal 4"" at 125,133")
         Assert.Equal(2, Frame.Screen.Where(Function(line) line.Contains(" at 125,")).Count())
     End Sub
 
     <Fact>
     Public Sub NextStopStaysUnknownWithinReachOfBothPlatforms()
         Run("at 102 -1712 30", "train on", "tick 3")
-        Assert.True(Shows("text ""Welcome to"""))
+        AssertShows("text ""Welcome to""")
         Assert.False(Shows("text ""Next Stop"""))
     End Sub
 
     <Fact>
     Public Sub StationIndexWrapsFromDavis2ToDavis1()
         Run("at 140 -1760 30", "train on", "tick 2")
-        Assert.True(Shows("text ""Davis"" at 125,153"))
+        AssertShows("text ""Davis"" at 125,153")
         Assert.Equal(100, Game.Player.Money)
         Run("at 0 -1500 30", "tick")
         Assert.Equal(98, Game.Player.Money)
