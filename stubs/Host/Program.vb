@@ -41,17 +41,17 @@ Public Module Program
         Dim player = Game.Player.Character
         Select Case words(0)
             Case "at"
-                Dim position As New Vector3(CSng(Val(words(1))), CSng(Val(words(2))), CSng(Val(words(3))))
+                Dim position = PositionIn(words)
                 If player.IsInTrain Then player.CurrentVehicle.Position = position Else player.Position = position
                 player.Heading = If(words.Length > 4, CSng(Val(words(4))), 0)
             Case "train"
                 If words(1) = "on" Then
                     player.CurrentVehicle = New Vehicle With {.ClassType = VehicleClass.Trains, .Position = player.Position}
                 Else
-                    player.Position = player.Position
+                    player.Position = player.Position ' which takes them off the train
                 End If
             Case "bike"
-                player.LastVehicle = New Vehicle With {.ClassType = VehicleClass.Cycles, .Position = New Vector3(CSng(Val(words(1))), CSng(Val(words(2))), CSng(Val(words(3))))}
+                player.LastVehicle = New Vehicle With {.ClassType = VehicleClass.Cycles, .Position = PositionIn(words)}
             Case "press"
                 Frame.Pressed.Add(CType([Enum].Parse(GetType(GTA.Control), words(1)), GTA.Control))
             Case "key"
@@ -89,6 +89,10 @@ Public Module Program
         Next
         Frame.Pressed.Clear()
     End Sub
+
+    Private Function PositionIn(words As String()) As Vector3
+        Return New Vector3(CSng(Val(words(1))), CSng(Val(words(2))), CSng(Val(words(3))))
+    End Function
 
     Private Function Text(value As Single) As String
         Return value.ToString("0.##", CultureInfo.InvariantCulture)
