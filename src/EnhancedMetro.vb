@@ -267,12 +267,16 @@ Public Class EnhancedMetro
     Public Sub LoadSettings()
         Dim valueS As String = ""
         If IsPremuim = True Then
-            ' A value that doesn't convert to Integer throws here, before SettingsLoaded is set.
+            ' A missing value or one that isn't a number keeps the current position.
             valueS = Me.Settings.GetValue("SETTINGS", "DISPLAYX")
-            DisplayX = CType(valueS, Integer)
+            If IsNumeric(valueS) Then
+                DisplayX = CType(valueS, Integer)
+            End If
 
             valueS = Me.Settings.GetValue("SETTINGS", "DISPLAYY")
-            DisplayY = CType(valueS, Integer)
+            If IsNumeric(valueS) Then
+                DisplayY = CType(valueS, Integer)
+            End If
 
             valueS = Me.Settings.GetValue("SETTINGS", "ENABLECUSTOMDISPLAYKEY")
             ' Only an exact "True" or "False" changes the flag; anything else keeps the current
@@ -727,9 +731,9 @@ Public Class EnhancedMetro
             End If
         End If
 
-        ' The first select moves from the direction choice to station picking, and a second select
-        ' teleports.
-        If Game.IsControlJustPressed(2, GTA.Control.PhoneSelect) Then
+        ' While the prompt is open, the first select moves from the direction choice to station
+        ' picking, and a second select teleports.
+        If Game.IsControlJustPressed(2, GTA.Control.PhoneSelect) And ShowSkipWaitingHint = True Then
             If ShowSkipTrackWHint = True Then
                 Game.FadeScreenOut(500)
                 Script.Wait(1000)
@@ -820,8 +824,8 @@ Public Class EnhancedMetro
                 ' Only a bike within 13 units of the player at boarding is taken along.
                 If LastBike.Position.DistanceTo(Game.Player.Character.Position) < 13 Then
                     ' Persistence keeps the game from removing the bike while it sits parked at
-                    ' (0, 0, 30) during the ride. BikeAttached stops it from being moved again on
-                    ' each tick.
+                    ' (0, 0, 30) during the ride, and is given up when it lands. BikeAttached stops
+                    ' it from being moved again on each tick.
                     LastBike.IsPersistent = True
                     LastBike.Position = New Vector3(0, 0, 30)
                     BikeAttached = True
@@ -841,6 +845,7 @@ Public Class EnhancedMetro
                     Dim posBike As Vector3 = New Vector3(Game.Player.Character.Position.X - x1, Game.Player.Character.Position.Y + y1, Game.Player.Character.Position.Z)
                     LastBike.Position = posBike
                     LastBike.Heading = Game.Player.Character.Heading
+                    LastBike.IsPersistent = False
                     BikeAttached = False
                 End If
             End If
@@ -1089,6 +1094,7 @@ Public Class EnhancedMetro
             End If
             If ShowSkipWaitingHint = True Then
                 ShowSkipWaitingHint = False
+                ShowSkipTrackWHint = False
             End If
         End If
     End Sub

@@ -64,15 +64,14 @@ Public Class EnhancedMetroTests
     End Sub
 
     <Fact>
-    Public Sub SettingsFallBackToLOrStopTheScript()
+    Public Sub SettingsFallBackToLAndToTheDefaultPosition()
         StartWith("DISPLAYX=13 DISPLAYY=13 ENABLECUSTOMDISPLAYKEY=True CUSTOMDISPLAYKEY=Home")
         Run("at 102 -1712 30", "key L", "tick", "up L", "tick")
         AssertShows("text ""Davis""")
 
-        StartWith("DISPLAYX=left DISPLAYY=13")
+        StartWith("DISPLAYX=left DISPLAYY=")
         Run("at 90 -1700 30", "train on", "tick 2")
-        Assert.Empty(Host.Program.Scripts)
-        Assert.Empty(Frame.Screen)
+        AssertShows("rectangle at 13,13 size 400,115")
     End Sub
 
     <Fact>
@@ -180,5 +179,14 @@ Public Class EnhancedMetroTests
         Host.Program.Start()
         Run("at 102 -1712 30", "press Context", "tick 2", "press Phone", "tick", "press PhoneSelect", "tick")
         Assert.Equal(New Vector3(-206, -1019, 30), Player.Position)
+
+        ' Select does nothing until the prompt is open, and walking away forgets a half-made choice.
+        Host.Program.Start()
+        Run("at -300 -354 10", "press Context", "tick 2", "press PhoneSelect", "tick", "press PhoneSelect", "tick")
+        Assert.Equal(New Vector3(-300, -354, 10), Player.Position)
+        Assert.Equal(100, Game.Player.Money)
+        Run("press Phone", "tick", "press PhoneSelect", "tick", "at 0 0 0", "tick", "at -206 -1019 30", "tick 4", "press Context", "tick 2",
+            "press Phone", "tick", "press PhoneSelect", "tick", "press PhoneSelect", "tick")
+        Assert.Equal(New Vector3(129, -1740, 30), Player.Position)
     End Sub
 End Class
