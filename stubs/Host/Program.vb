@@ -9,7 +9,7 @@ Imports GTA
 Imports GTA.Math
 
 Public Module Program
-    Public ReadOnly Scripts As New List(Of Script)
+    Private ReadOnly Scripts As New List(Of Script)
 
     Sub Main()
         AddHandler Frame.Happened, AddressOf Console.WriteLine
