@@ -63,7 +63,7 @@ Public Class EnhancedMetro
     ''' <summary>
     ''' Re-armed every 4th tick to debounce the display toggle.
     ''' </summary>
-    Public kd As Boolean = True
+    Public CanToggleDisplay As Boolean = True
     Public DisplayMD As Boolean = False
     Public IsPremuim As Boolean = True
     Public DisplayRadius As Short = 90
@@ -1182,26 +1182,27 @@ Public Class EnhancedMetro
             End If
 
             If (EnableCustomDisplayKey = False And Game.IsControlJustPressed(2, GTA.Control.Context)) Or (EnableCustomDisplayKey = True And Game.IsKeyPressed(CustomDisplayKey)) Then
-                ' The first branch clears kd, so the second branch can't undo the same toggle in
-                ' the same tick. IsKeyPressed reports a held key, and kd comes back only every 4th
-                ' tick, so holding the custom key toggles the board at most once per 4 ticks.
-                If DisplayMD = False And kd = True Then
+                ' The first branch clears CanToggleDisplay, so the second branch can't undo the same
+                ' toggle in the same tick. IsKeyPressed reports a held key, and CanToggleDisplay comes
+                ' back only every 4th tick, so holding the custom key toggles the board at most once
+                ' per 4 ticks.
+                If DisplayMD = False And CanToggleDisplay = True Then
                     DisplayMD = True
-                    kd = False
+                    CanToggleDisplay = False
                 End If
-                If DisplayMD = True And kd = True Then
+                If DisplayMD = True And CanToggleDisplay = True Then
                     DisplayMD = False
                     ShowSkipTrackWHint = False
                     ShowSkipWaitingHint = False
                     IsChoosenFirstDirection = True
-                    kd = False
+                    CanToggleDisplay = False
                 End If
             End If
 
             Timer = Timer + 1
 
             If Timer Mod 4 = 0 Then
-                kd = True
+                CanToggleDisplay = True
             End If
 
             ' Timer wraps only while no countdown runs, so Timer - TimerSet never goes negative
