@@ -893,36 +893,36 @@ Public Class EnhancedMetro
         For i As Integer = 0 To 19
             If Game.Player.Character.Position.DistanceTo(NextStation(i)) < DisplayRadius And Not Game.Player.Character.IsInVehicle And Not Game.Player.Character.IsInTrain Then
                 station1 = StationName(NextStation(i))
-                Dim Interval1 As Integer = i
+                Dim TerminalIndex As Integer = i
                 ' Walks to the end of this platform's run to name its direction.
-                While Not IsTerminal(Interval1)
-                    Interval1 = Interval1 + 1
+                While Not IsTerminal(TerminalIndex)
+                    TerminalIndex = TerminalIndex + 1
                 End While
                 If DisplayN1 = 0 Then
                     ' A run ending at 19 is direction 1 (Davis) and any other run is direction 2,
                     ' matching the numbers in SkipWaiting's hint.
-                    If Interval1 = 19 Then
+                    If TerminalIndex = 19 Then
                         DisplayN1 = 1
                     Else
                         DisplayN1 = 2
                     End If
                     ' A platform that is itself the terminal shows "Terminal" in red instead of a
                     ' destination.
-                    If Not Interval1 = i Then
-                        direction1 = StationName(NextStation(Interval1))
+                    If Not TerminalIndex = i Then
+                        direction1 = StationName(NextStation(TerminalIndex))
                     Else
                         direction1 = "Terminal"
                     End If
                     StationIndex1 = i
                 Else
                     If DisplayN2 = 0 Then
-                        If Interval1 = 19 Then
+                        If TerminalIndex = 19 Then
                             DisplayN2 = 1
                         Else
                             DisplayN2 = 2
                         End If
-                        If Not Interval1 = i Then
-                            direction2 = StationName(NextStation(Interval1))
+                        If Not TerminalIndex = i Then
+                            direction2 = StationName(NextStation(TerminalIndex))
                         Else
                             direction2 = "Terminal"
                         End If
