@@ -599,7 +599,6 @@ Public Class EnhancedMetro
                 ' Skipping is offered only between stations, away from both the next and the last
                 ' platform.
                 If IsNear(NextStation(NextStationIndex)) = False And IsNear(NextStation(CurrentStationIndex(NextStationIndex))) = False Then
-                    Dim text As String = ""
                     ' Hinted makes each help text be sent once, and clearing it sends the updated
                     ' text on the next tick. The flag is shared with SkipWaiting and MetroDisplay.
                     If ShowSkipTrackHint = False Then
@@ -609,8 +608,7 @@ Public Class EnhancedMetro
                         End If
                     Else
                         If Hinted = False Then
-                            text = "Use phone keys. Selected station: " & StationName(NextStation(ChoosenStationIndex))
-                            DisplayHelpTextThisFrame(text)
+                            DisplayHelpTextThisFrame("Use phone keys. Selected station: " & StationName(NextStation(ChoosenStationIndex)))
                             Hinted = True
                         End If
                     End If
@@ -681,7 +679,6 @@ Public Class EnhancedMetro
         End If
     End Sub
     Public Sub SkipWaiting()
-        Dim text As String = ""
         If ShowSkipWaitingHint = False Then
             If Hinted = False Then
                 If EnableCustomSkipWaitingKey = False Then
@@ -701,8 +698,7 @@ Public Class EnhancedMetro
                     End If
                     Hinted = True
                 Else
-                    text = "Use phone keys. Selected station: " & StationName(NextStation(ChoosenStationIndex))
-                    DisplayHelpTextThisFrame(text)
+                    DisplayHelpTextThisFrame("Use phone keys. Selected station: " & StationName(NextStation(ChoosenStationIndex)))
                     Hinted = True
                 End If
             End If
