@@ -938,7 +938,7 @@ Public Class EnhancedMetro
             End If
             Dim RectangleBackground1 As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY), New Size(400, 163), Color.FromArgb(150, 0, 0, 0))
             RectangleBackground1.draw()
-            UI.DrawTexture(".\\scripts\\EnhancedMetro\\Images\\LST_Logo.png", 0, 1, 100, New Point(DisplayX + 170, DisplayY + 4), New Size(59, 59))
+            UI.DrawTexture(".\scripts\EnhancedMetro\Images\LST_Logo.png", 0, 1, 100, New Point(DisplayX + 170, DisplayY + 4), New Size(59, 59))
 
             Dim Text1 As UIText = New UIText(station1, New Point(DisplayX + 200, DisplayY + 66), 1, Color.FromArgb(255, 255, 255, 255), 2, True)
             Text1.Draw()

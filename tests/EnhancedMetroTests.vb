@@ -79,7 +79,7 @@ Public Class EnhancedMetroTests
         Run("at 102 -1712 30", "press Context", "tick")
         Assert.Empty(Frame.Screen)
         Run("tick")
-        AssertShows("texture .\\scripts\\EnhancedMetro\\Images\\LST_Logo.png at 183,17", "text ""Davis"" at 213,79", "text ""M"" at 69,127",
+        AssertShows("texture .\scripts\EnhancedMetro\Images\LST_Logo.png at 183,17", "text ""Davis"" at 213,79", "text ""M"" at 69,127",
                     "text ""Pillbox South"" at 125,140", "text ""LSIA Terminal 4"" at 269,140", "text ""Terminal"" at 269,180 scale 0.5 color 255,255,0,0")
         Run("press Context", "tick 2")
         AssertShows("text ""Davis""")
