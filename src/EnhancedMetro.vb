@@ -937,7 +937,7 @@ Public Class EnhancedMetro
                 SkipWaiting()
             End If
             Dim RectangleBackground1 As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY), New Size(400, 163), Color.FromArgb(150, 0, 0, 0))
-            RectangleBackground1.draw()
+            RectangleBackground1.Draw()
             UI.DrawTexture(".\scripts\EnhancedMetro\Images\LST_Logo.png", 0, 1, 100, New Point(DisplayX + 170, DisplayY + 4), New Size(59, 59))
 
             Dim Text1 As UIText = New UIText(station1, New Point(DisplayX + 200, DisplayY + 66), 1, Color.FromArgb(255, 255, 255, 255), 2, True)
@@ -1034,7 +1034,7 @@ Public Class EnhancedMetro
                 ' The second row sits 40 pixels lower, on its own 40-pixel band under the
                 ' 163-pixel board.
                 Dim RectangleBackground2 As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 163), New Size(400, 40), Color.FromArgb(150, 0, 0, 0))
-                RectangleBackground2.draw()
+                RectangleBackground2.Draw()
 
                 If StationIndex2 = 0 Or StationIndex2 = 1 Or StationIndex2 = 6 Or StationIndex2 = 7 Or StationIndex2 = 12 Or StationIndex2 = 13 Or StationIndex2 = 18 Or StationIndex2 = 19 Then
 
@@ -1101,7 +1101,7 @@ Public Class EnhancedMetro
                 DisplayMD = False
             End If
             Dim RectangleBackground1 As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY), New Size(400, 115), Color.FromArgb(150, 0, 0, 0))
-            RectangleBackground1.draw()
+            RectangleBackground1.Draw()
             Dim Text3 As UIText = New UIText("M", New Point(DisplayX + 56, DisplayY + 23), 1, Color.FromArgb(255, 255, 42, 63), 0, True)
             Text3.Draw()
             If IsKnownNextStationIndex = False Then
@@ -1117,7 +1117,7 @@ Public Class EnhancedMetro
                     NextStationTerminalIndex = NextStationTerminalIndex + 1
                 End While
                 Dim RectangleBackground2 As UIRectangle = New UIRectangle(New Point(DisplayX, DisplayY + 115), New Size(400, 55), Color.FromArgb(150, 0, 0, 0))
-                RectangleBackground2.draw()
+                RectangleBackground2.Draw()
                 Text3 = New UIText(StationName(NextStation(NextStationTerminalIndex)), New Point(DisplayX + 256, DisplayY + 25), 0.72, Color.FromArgb(255, 255, 255, 255), 2, True)
                 Text3.Draw()
                 Text3 = New UIText("Next Stop", New Point(DisplayX + 56, DisplayY + 150), 0.25, Color.FromArgb(255, 255, 255, 255), 2, True)
