@@ -714,12 +714,12 @@ Public Class EnhancedMetro
                 ' A platform at a terminal index offers only one direction, so the direction step
                 ' is skipped and picking starts at the stop after the other platform. At Davis,
                 ' StationIndex1 = 0 and StationIndex2 = 19, so picking starts at 1.
-                If StationIndex1 = 9 Or StationIndex1 = 19 Then
+                If IsTerminal(StationIndex1) Then
                     ShowSkipTrackWHint = True
                     ChoosenStationIndex = StationIndex2 + 1
                     StationIndex = StationIndex2
                 End If
-                If StationIndex2 = 9 Or StationIndex2 = 19 Then
+                If IsTerminal(StationIndex2) Then
                     ShowSkipTrackWHint = True
                     ChoosenStationIndex = StationIndex1 + 1
                     StationIndex = StationIndex1
