@@ -6,8 +6,8 @@ Imports GTA.Native
 
 ''' <summary>
 ''' Tick-driven script that tracks the ride (IsInMetro, NextStationIndex) and uses it for the fare,
-''' carrying a bike, skipping to a station and both boards. All state lives in shared fields read
-''' across methods.
+''' carrying a bike, skipping to a station and both boards. All state lives in instance fields
+''' that the methods share.
 ''' </summary>
 Public Class EnhancedMetro
     Inherits Script
